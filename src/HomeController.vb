@@ -10,10 +10,10 @@ Public Class HomeController
         If sCompany = "" Then Return False
         If sKey = "" Then Return False
         Dim sessionId As String = Session.SessionID
-        System.IO.Directory.CreateDirectory(pelritoUtils.GetTempFolder() & "\K-sessions")
-        Dim sSessionFile As String = pelritoUtils.GetTempFolder() & "\K-sessions\" & sessionId & ".TXT"
-        pelritoUtils.WriteCompleteFile(sSessionFile, sCompany)
-        ViewBag.Company = pelritoWebUtils.CleanCompanyName(sCompany)
+        System.IO.Directory.CreateDirectory(kmtUtils.GetTempFolder() & "\K-sessions")
+        Dim sSessionFile As String = kmtUtils.GetTempFolder() & "\K-sessions\" & sessionId & ".TXT"
+        kmtUtils.WriteCompleteFile(sSessionFile, sCompany)
+        ViewBag.Company = kmtWebUtils.CleanCompanyName(sCompany)
         Return True
     End Function
 

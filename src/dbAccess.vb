@@ -5,7 +5,7 @@ Public Class dbAccess
 
 
     Public Sub New(ByVal bConnect As Boolean, company As String)
-        _company = pelritoWebUtils.CleanCompanyName(company)
+        _company = kmtWebUtils.CleanCompanyName(company)
         If bConnect Then Connect()
     End Sub
 
@@ -169,8 +169,8 @@ Public Class dbAccess
     Private Function GetDeviceUtilisation(deviceid As String) As String
 
         Dim iTotalCaptures As Integer
-        iTotalCaptures = pelritoUtils.ToInt(QuickQuery("SELECT SUM(capcount) from tblMetrics WHERE deviceid=@deviceid", New SqlParameter("@deviceid", If(deviceid, ""))))
-        Dim dtEarliest As Date = pelritoUtils.ToDate(QuickQuery("SELECT MIN(captureddate) from tblMetrics WHERE deviceid=@deviceid", New SqlParameter("@deviceid", If(deviceid, ""))))
+        iTotalCaptures = kmtUtils.ToInt(QuickQuery("SELECT SUM(capcount) from tblMetrics WHERE deviceid=@deviceid", New SqlParameter("@deviceid", If(deviceid, ""))))
+        Dim dtEarliest As Date = kmtUtils.ToDate(QuickQuery("SELECT MIN(captureddate) from tblMetrics WHERE deviceid=@deviceid", New SqlParameter("@deviceid", If(deviceid, ""))))
         Dim iNumDays As Double = Math.Round(DateTime.Now.Subtract(dtEarliest).TotalDays)
         If iNumDays <= 0 Then iNumDays = 1
         Return iTotalCaptures / iNumDays
@@ -193,7 +193,7 @@ Public Class dbAccess
         oReader = oCommand.ExecuteReader()
         While oReader.Read
             cn = oReader
-            dt = pelritoUtils.ToDate(cn.Item(2).ToString)
+            dt = kmtUtils.ToDate(cn.Item(2).ToString)
             Dim sAge As String = NicelyFormattedTimespan(DateTime.Now.Subtract(dt))
             list.Add(New dbRow(cn.Item(0).ToString, cn.Item(1).ToString, sAge, "pts/day", cn.Item(3).ToString))
         End While
@@ -206,7 +206,7 @@ Public Class dbAccess
     End Function
 
     Public Function GetTotalProgress(sReportingPeriod As String) As List(Of dbRow)
-        Dim d1 As Date = pelritoUtils.ToDate(QuickQuery("SELECT MIN(captureddate) from tblMetrics"))
+        Dim d1 As Date = kmtUtils.ToDate(QuickQuery("SELECT MIN(captureddate) from tblMetrics"))
 
 
         Dim iWeekCount As Integer
@@ -220,7 +220,7 @@ Public Class dbAccess
         Do
             sSQL = "SELECT sum(capcount) from tblMetrics WHERE captureddate BETWEEN " & sqldate(dtStartOfWeek) & " and " & sqldate(dtStartOfWeek.AddDays(7))
             list.Add(New dbRow(dtStartOfWeek.ToString("ddMMM"), iWeekCount.ToString))
-            iWeekCount += pelritoUtils.ToInt(QuickQuery(sSQL))
+            iWeekCount += kmtUtils.ToInt(QuickQuery(sSQL))
             dtStartOfWeek = dtStartOfWeek.AddDays(7)
         Loop While dtStartOfWeek < dtTo
         Return list
