@@ -10,13 +10,17 @@ if ! dpkg -s $packages >/dev/null 2>&1; then
     DEBIAN_FRONTEND=noninteractive apt-get install -y --no-install-recommends $packages
 fi
 dotnet build "$root/src/mvcLocation.vbproj"
+dotnet build "$root/stubs/SqlServer/SqlServer.vbproj" -o "$root/stubs/SqlServer/bin"
 
 mkdir -p "$work/tmp"
 cd "$work"
+# the tests start from an empty database
+[ "${1:-start}" = test ] && rm -f garrivia.db
 export TMPDIR="$work/tmp" RUN_DIR="$work"
 pids=()
 trap 'kill "${pids[@]}" 2>/dev/null; wait' EXIT
 /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$work/mail" & pids+=($!)
+dotnet "$root/stubs/SqlServer/bin/SqlServer.dll" "$root/src/App_Data/garrivia.sql" & pids+=($!)
 PATH="$root/stubs:$PATH" fastcgi-mono-server4 /applications=/:"$root/src/" /socket=tcp:127.0.0.1:9000 & pids+=($!)
 nginx -c "$root/nginx.conf" -p "$work/" & pids+=($!)
 # Mono compiles Global.asax on the first request

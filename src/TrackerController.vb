@@ -191,7 +191,7 @@ Public Class TrackerController
     Private Sub AppendDummyDemoData(ByRef rResults As List(Of dbAccess.dbRow), ByVal sCompany As String, ByVal speriod As String)
         If kmtWebUtils.CleanCompanyName(sCompany) <> "Demo Company" Then Return
 
-        If speriod = "Today" Then Exit Sub
+        If speriod = "today" Then Exit Sub
         rResults.Add(New dbAccess.dbRow({"jane.doe", "52"}))
         rResults.Add(New dbAccess.dbRow({"john.smith", "34"}))
         rResults.Add(New dbAccess.dbRow({"sam.taylor", "4"}))
