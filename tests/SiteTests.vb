@@ -13,12 +13,8 @@ Public Class SiteTests
         Return Web.GetStringAsync(url).Result
     End Function
 
-    Private Function Gps(d As Date) As String
-        Return d.ToString("yyyy-MM-ddTHH:mm:ss")
-    End Function
-
     Private Function Update(company As String, device As String, user As String, lat As Double, gpsTime As Date, ver As String, payload As String) As String
-        Return GetText($"Tracker/kmobileUpdate?msgId=m{Id}&company={Uri.EscapeDataString(company)}&device={device}&user={user}&lat={lat}&lng=-0.5&GPSDateTime={Gps(gpsTime)}&ver={ver}&payload={Uri.EscapeDataString(payload)}")
+        Return GetText($"Tracker/kmobileUpdate?msgId=m{Id}&company={Uri.EscapeDataString(company)}&device={device}&user={user}&lat={lat}&lng=-0.5&GPSDateTime={gpsTime:yyyy-MM-ddTHH:mm:ss}&ver={ver}&payload={Uri.EscapeDataString(payload)}")
     End Function
 
     Private Function Alert(company As String, user As String, lat As Double) As String

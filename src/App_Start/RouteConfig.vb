@@ -3,7 +3,6 @@ Imports System.Web.Routing
 
 Public Module RouteConfig
     Public Sub RegisterRoutes(ByVal routes As RouteCollection)
-        routes.IgnoreRoute("{resource}.axd/{*pathInfo}")
         'under Mono this route would otherwise take the bundles from the BundleModule
         routes.IgnoreRoute("bundles/{*pathInfo}")
 
