@@ -10,7 +10,7 @@ Public Class dbAccess
     End Sub
 
     Public Sub Connect()
-        If _cn Is Nothing Then _cn = New SqlConnection("data source=localhost\DALDARIX;initial catalog=garrivia;User ID=sa;Password=YOUR_PASSWORD;Persist Security Info=True;")
+        If _cn Is Nothing Then _cn = New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("garrivia").ConnectionString)
         _cn.Open()
     End Sub
 
