@@ -107,7 +107,7 @@ Public Class TrackerController
         sMsg &= "User:" & user & Environment.NewLine
         sMsg &= "Time:" & kmtUtils.StandardDate(GPSDateTime, True) & Environment.NewLine & Environment.NewLine
 
-        If lat > 0 Then
+        If lat <> 0 Then
             sMsg &= "The last known location for this user can be viewed here:" & Environment.NewLine & sMap
         End If
 

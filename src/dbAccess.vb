@@ -98,7 +98,7 @@ Public Class dbAccess
 
     Public Function UpdateLatestLocation(company As String, device As String, user As String, lat As Double, lng As Double, GPSDateTime As Date) As Boolean
 
-        If lat > 0 Then
+        If lat <> 0 Then
             Dim oCommand As SqlCommand
             Dim iRowsAffected As Integer
             Dim sSQL As String

@@ -82,7 +82,7 @@ Public Class SiteTests
     End Sub
 
     <Fact>
-    Sub LocationMovesOnlyToANewerPositiveFix()
+    Sub LocationMovesOnlyToANewerNonZeroFix()
         Update("Acme Ltd", "d" & Id, "ann" & Id, 51.5, #12/1/2026 9:00#, "1.0", "")
         Update("Acme Ltd", "d" & Id, "bob" & Id, 52.5, #12/1/2026 8:00#, "2.0", "")
         Assert.Equal({$"bob{Id}|2.0|51.5"}, Rows("SELECT username,mobileappver,lat FROM tblLocations WHERE deviceid=@value", "d" & Id))
@@ -90,6 +90,8 @@ Public Class SiteTests
         Assert.Equal({"51.5"}, Rows("SELECT lat FROM tblLocations WHERE deviceid=@value", "d" & Id))
         Update("Acme Ltd", "d" & Id, "bob" & Id, 53.5, #12/1/2026 10:00#, "2.0", "")
         Assert.Equal({"53.5|2026-12-01 10:00:00"}, Rows("SELECT lat,gpstime FROM tblLocations WHERE deviceid=@value", "d" & Id))
+        Update("Acme Ltd", "d" & Id, "bob" & Id, -33.5, #12/1/2026 11:00#, "2.0", "")
+        Assert.Equal({"-33.5"}, Rows("SELECT lat FROM tblLocations WHERE deviceid=@value", "d" & Id))
     End Sub
 
     <Fact>
@@ -103,6 +105,8 @@ Public Class SiteTests
         Assert.Contains("center=51.500000,-0.500000", mail)
         Alert("Co" & Id, "bob" & Id, 0)
         Assert.DoesNotContain("staticmap", MailTo("bob" & Id))
+        Alert("Co" & Id, "dee" & Id, -33.9)
+        Assert.Contains("center=-33.900000,-0.500000", MailTo("dee" & Id))
         Alert("None" & Id, "cy" & Id, 51.5)
         Assert.Null(MailTo("cy" & Id))
     End Sub
