@@ -49,17 +49,18 @@ Public Class dbAccess
         Dim sUserQuery As String = ""
         If sGroupBy = "user" Then
             sUserQuery = "SELECT username,sum(capcount) from tblMetrics"
-            sUserQuery = sUserQuery & " WHERE captureddate BETWEEN " & sqldate(dtFrom) & " and " & sqldate(dtTo)
+            sUserQuery = sUserQuery & " WHERE company=@company and captureddate BETWEEN " & sqldate(dtFrom) & " and " & sqldate(dtTo)
             sUserQuery = sUserQuery & " GROUP BY username"
             sUserQuery = sUserQuery & " ORDER BY username"
         Else
             sUserQuery = "SELECT feature,sum(capcount) from tblMetrics"
-            sUserQuery = sUserQuery & " WHERE captureddate BETWEEN " & sqldate(dtFrom) & " and " & sqldate(dtTo)
+            sUserQuery = sUserQuery & " WHERE company=@company and captureddate BETWEEN " & sqldate(dtFrom) & " and " & sqldate(dtTo)
             sUserQuery = sUserQuery & " GROUP BY feature"
             sUserQuery = sUserQuery & " ORDER BY sum(capcount) desc"
         End If
 
         oCommand = New SqlCommand(sUserQuery, _cn)
+        oCommand.Parameters.AddWithValue("@company", _company)
         oReader = oCommand.ExecuteReader()
         Dim list As New List(Of dbRow)
         While oReader.Read
@@ -84,9 +85,10 @@ Public Class dbAccess
         Dim cn As IDataRecord
         Dim dsTimehorizon As New TimeSpan(72, 0, 0)
         dtFrom = Date.Today.Subtract(dsTimehorizon)
-        Dim sUserQuery As String = "SELECT lat,lng,username FROM tblLocations WHERE gpstime > " & sqldate(dtFrom)
+        Dim sUserQuery As String = "SELECT lat,lng,username FROM tblLocations WHERE company=@company and gpstime > " & sqldate(dtFrom)
         Dim users As New List(Of dbRow)
         oCommand = New SqlCommand(sUserQuery, _cn)
+        oCommand.Parameters.AddWithValue("@company", _company)
         oReader = oCommand.ExecuteReader()
         While oReader.Read
             cn = oReader
@@ -186,10 +188,11 @@ Public Class dbAccess
         Dim oReader As SqlDataReader
         Dim oCommand As SqlCommand
         Dim cn As IDataRecord
-        Dim sUserQuery As String = "SELECT deviceid,username,lastcomsreceived,mobileappver from tblLocations"
+        Dim sUserQuery As String = "SELECT deviceid,username,lastcomsreceived,mobileappver from tblLocations WHERE company=@company"
         Dim list As New List(Of dbRow)
         Dim dt As Date
         oCommand = New SqlCommand(sUserQuery, _cn)
+        oCommand.Parameters.AddWithValue("@company", _company)
         oReader = oCommand.ExecuteReader()
         While oReader.Read
             cn = oReader
@@ -206,7 +209,7 @@ Public Class dbAccess
     End Function
 
     Public Function GetTotalProgress(sReportingPeriod As String) As List(Of dbRow)
-        Dim d1 As Date = kmtUtils.ToDate(QuickQuery("SELECT MIN(captureddate) from tblMetrics"))
+        Dim d1 As Date = kmtUtils.ToDate(QuickQuery("SELECT MIN(captureddate) from tblMetrics WHERE company=@company", New SqlParameter("@company", _company)))
 
 
         Dim iWeekCount As Integer
@@ -218,9 +221,9 @@ Public Class dbAccess
 
         Dim dtTo As Date = Date.Now.AddDays(7)
         Do
-            sSQL = "SELECT sum(capcount) from tblMetrics WHERE captureddate BETWEEN " & sqldate(dtStartOfWeek) & " and " & sqldate(dtStartOfWeek.AddDays(7))
+            sSQL = "SELECT sum(capcount) from tblMetrics WHERE company=@company and captureddate BETWEEN " & sqldate(dtStartOfWeek) & " and " & sqldate(dtStartOfWeek.AddDays(7))
             list.Add(New dbRow(dtStartOfWeek.ToString("ddMMM"), iWeekCount.ToString))
-            iWeekCount += kmtUtils.ToInt(QuickQuery(sSQL))
+            iWeekCount += kmtUtils.ToInt(QuickQuery(sSQL, New SqlParameter("@company", _company)))
             dtStartOfWeek = dtStartOfWeek.AddDays(7)
         Loop While dtStartOfWeek < dtTo
         Return list

@@ -69,8 +69,12 @@ Public Class SiteTests
         Assert.Contains("{""c"":[{""v"":""jane.doe""},{""v"":52}]}", totals)
         Assert.Contains("sam.taylor", totals)
         Assert.DoesNotContain("jane.doe", GetText("Tracker/TotalsByUserInPeriod?period=today"))
+        Update("Co" & Id, "d" & Id, "oth" & Id, 51.5, Date.Now, "1.0", $"{{""f{Id}"":1}}")
         GetText("Home/Index?Company=Acme%20Ltd&Key=k1")
         Assert.DoesNotContain("jane.doe", GetText("Tracker/TotalsByUser"))
+        For Each report In {"TotalsByUser", "TotalsByFeature", "DeviceUtilisation", "LiveLocations?maxage=72"}
+            Assert.DoesNotContain(Id, GetText("Tracker/" & report))
+        Next
     End Sub
 
     <Fact>
