@@ -165,7 +165,7 @@ Public Class TrackerController
         For Each sArg In args
             iNum = 0
             If Not Double.TryParse(sArg, iNum) Then
-                sArg = """" & sArg & """"
+                sArg = """" & HttpUtility.JavaScriptStringEncode(sArg) & """"
             End If
             sData &= "{""v"":" & sArg & "},"
         Next

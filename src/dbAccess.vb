@@ -130,7 +130,7 @@ Public Class dbAccess
         oCommand.Parameters.AddWithValue("@device", If(device, ""))
         iRowsAffected = oCommand.ExecuteNonQuery()
         If iRowsAffected = 0 Then           'for new asset 
-            sSQL = "INSERT INTO tblLocations (company,deviceid,username,lastcomsreceived) VALUES (@company,@device,@user," & sqldate(Now) & ")"
+            sSQL = "INSERT INTO tblLocations (company,deviceid,username,lastcomsreceived,mobileappver) VALUES (@company,@device,@user," & sqldate(Now) & ",@ver)"
             oCommand.CommandText = sSQL
             iRowsAffected = oCommand.ExecuteNonQuery()
             If iRowsAffected = 0 Then Return False
