@@ -158,7 +158,7 @@ Public Class TrackerController
         Return "{""label"":""" & sName & """,""type"":""" & sType & """}"
     End Function
 
-    Private Function GoogleTableRowAsText2(ByVal args As List(Of String)) As String
+    Private Function GoogleTableRowAsText(ByVal args As List(Of String)) As String
         Dim sData As String = "{""c"":["
         Dim iNum As Double
 
@@ -213,7 +213,7 @@ Public Class TrackerController
 
         sJSON &= """rows"": ["
         For Each row In results
-            sJSON &= GoogleTableRowAsText2(row.dbItems) & ","
+            sJSON &= GoogleTableRowAsText(row.dbItems) & ","
         Next
         sJSON = sJSON.Trim(",") & "]}"
         Return sJSON
@@ -234,7 +234,7 @@ Public Class TrackerController
 
         sJSON &= """rows"": ["
         For Each row In results
-            sJSON &= GoogleTableRowAsText2(row.dbItems) & ","
+            sJSON &= GoogleTableRowAsText(row.dbItems) & ","
         Next
         sJSON = sJSON.Trim(",") & "]}"
         Return sJSON
@@ -256,7 +256,7 @@ Public Class TrackerController
 
         sJSON &= """rows"": ["
         For Each row In results
-            sJSON &= GoogleTableRowAsText2(row.dbItems) & ","
+            sJSON &= GoogleTableRowAsText(row.dbItems) & ","
         Next
         sJSON = sJSON.Trim(",") & "]}"
         Return sJSON
@@ -280,14 +280,14 @@ Public Class TrackerController
         sJSON &= """rows"": ["
         For Each row In results
             If iPos < 9 Then
-                sJSON &= GoogleTableRowAsText2(row.dbItems) & ","
+                sJSON &= GoogleTableRowAsText(row.dbItems) & ","
             Else
                 iOther += kmtUtils.ToInt(row.dbItems(1).ToString)
             End If
             iPos += 1
         Next
         If iOther > 0 Then
-            sJSON &= GoogleTableRowAsText2(New List(Of String)({"Other", iOther}))
+            sJSON &= GoogleTableRowAsText(New List(Of String)({"Other", iOther}))
         End If
         sJSON = sJSON.Trim(",") & "]}"
         Return sJSON
@@ -310,7 +310,7 @@ Public Class TrackerController
 
         sJSON &= """rows"": ["
         For Each row In results
-            sJSON &= GoogleTableRowAsText2(row.dbItems) & ","
+            sJSON &= GoogleTableRowAsText(row.dbItems) & ","
         Next
         sJSON = sJSON.Trim(",") & "]}"
         Return sJSON
@@ -331,7 +331,7 @@ Public Class TrackerController
 
         sJSON &= """rows"": ["
         For Each row In results
-            sJSON &= GoogleTableRowAsText2(row.dbItems) & ","
+            sJSON &= GoogleTableRowAsText(row.dbItems) & ","
         Next
         sJSON = sJSON.Trim(",") & "]}"
         Return sJSON
