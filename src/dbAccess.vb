@@ -28,7 +28,6 @@ Public Class dbAccess
         Dim dtFrom, dtTo As Date
         Dim oReader As SqlDataReader
         Dim oCommand As SqlCommand
-        Dim cn As IDataRecord
         If period = "today" Then
             dtFrom = Date.Today
             dtTo = dtFrom.AddDays(1)
@@ -64,9 +63,8 @@ Public Class dbAccess
         oReader = oCommand.ExecuteReader()
         Dim list As New List(Of dbRow)
         While oReader.Read
-            cn = oReader
 
-            list.Add(New dbRow(cn.Item(0).ToString, cn.Item(1).ToString))
+            list.Add(New dbRow(oReader.Item(0).ToString, oReader.Item(1).ToString))
 
         End While
         oReader.Close()
@@ -82,7 +80,6 @@ Public Class dbAccess
         Dim dtFrom As Date
         Dim oReader As SqlDataReader
         Dim oCommand As SqlCommand
-        Dim cn As IDataRecord
         Dim dsTimehorizon As New TimeSpan(72, 0, 0)
         dtFrom = Date.Today.Subtract(dsTimehorizon)
         Dim sUserQuery As String = "SELECT lat,lng,username FROM tblLocations WHERE company=@company and gpstime > " & sqldate(dtFrom)
@@ -91,8 +88,7 @@ Public Class dbAccess
         oCommand.Parameters.AddWithValue("@company", _company)
         oReader = oCommand.ExecuteReader()
         While oReader.Read
-            cn = oReader
-            users.Add(New dbRow(cn.Item(0).ToString, cn.Item(1).ToString, cn.Item(2).ToString))
+            users.Add(New dbRow(oReader.Item(0).ToString, oReader.Item(1).ToString, oReader.Item(2).ToString))
         End While
         oReader.Close()
         Return users
@@ -156,15 +152,14 @@ Public Class dbAccess
         Return True
     End Function
     Private Function QuickQuery(sSQL As String, ParamArray params As SqlParameter()) As String
-        Dim oCommand As New SqlCommand(sSQL, _cn), cn As IDataRecord
+        Dim oCommand As New SqlCommand(sSQL, _cn)
         oCommand.Parameters.AddRange(params)
         Dim reader As SqlDataReader = oCommand.ExecuteReader()
         If Not reader.Read Then
             reader.Close()
             Return ""
         End If
-        cn = reader
-        QuickQuery = cn.Item(0).ToString
+        QuickQuery = reader.Item(0).ToString
         reader.Close()
     End Function
 
@@ -187,7 +182,6 @@ Public Class dbAccess
     Public Function GetUtilisations() As List(Of dbRow)
         Dim oReader As SqlDataReader
         Dim oCommand As SqlCommand
-        Dim cn As IDataRecord
         Dim sUserQuery As String = "SELECT deviceid,username,lastcomsreceived,mobileappver from tblLocations WHERE company=@company"
         Dim list As New List(Of dbRow)
         Dim dt As Date
@@ -195,10 +189,9 @@ Public Class dbAccess
         oCommand.Parameters.AddWithValue("@company", _company)
         oReader = oCommand.ExecuteReader()
         While oReader.Read
-            cn = oReader
-            dt = kmtUtils.ToDate(cn.Item(2).ToString)
+            dt = kmtUtils.ToDate(oReader.Item(2).ToString)
             Dim sAge As String = NicelyFormattedTimespan(DateTime.Now.Subtract(dt))
-            list.Add(New dbRow(cn.Item(0).ToString, cn.Item(1).ToString, sAge, "pts/day", cn.Item(3).ToString))
+            list.Add(New dbRow(oReader.Item(0).ToString, oReader.Item(1).ToString, sAge, "pts/day", oReader.Item(3).ToString))
         End While
         oReader.Close()
         For Each row As dbRow In list
