@@ -163,7 +163,6 @@ Public Class TrackerController
         Dim iNum As Double
 
         For Each sArg In args
-            iNum = 0
             If Not Double.TryParse(sArg, iNum) Then
                 sArg = """" & HttpUtility.JavaScriptStringEncode(sArg) & """"
             End If
@@ -282,7 +281,7 @@ Public Class TrackerController
             If iPos < 9 Then
                 sJSON &= GoogleTableRowAsText(row.dbItems) & ","
             Else
-                iOther += kmtUtils.ToInt(row.dbItems(1).ToString)
+                iOther += kmtUtils.ToInt(row.dbItems(1))
             End If
             iPos += 1
         Next

@@ -98,7 +98,6 @@ Public Class dbAccess
 
         If lat <> 0 Then
             Dim oCommand As SqlCommand
-            Dim iRowsAffected As Integer
             Dim sSQL As String
 
             sSQL = "UPDATE tblLocations SET lat=" & lat.ToString("0.000000") & ",lng=" & lng.ToString("0.000000") & ",gpstime=" & sqldate(GPSDateTime)
@@ -106,8 +105,7 @@ Public Class dbAccess
             oCommand = New SqlCommand(sSQL, _cn)
             oCommand.Parameters.AddWithValue("@company", If(company, ""))
             oCommand.Parameters.AddWithValue("@device", If(device, ""))
-            iRowsAffected = oCommand.ExecuteNonQuery()
-            oCommand = Nothing
+            oCommand.ExecuteNonQuery()
         End If
         Return True
     End Function
@@ -163,7 +161,7 @@ Public Class dbAccess
         reader.Close()
     End Function
 
-    Private Function GetDeviceUtilisation(deviceid As String) As String
+    Private Function GetDeviceUtilisation(deviceid As String) As Double
 
         Dim iTotalCaptures As Integer
         iTotalCaptures = kmtUtils.ToInt(QuickQuery("SELECT SUM(capcount) from tblMetrics WHERE deviceid=@deviceid", New SqlParameter("@deviceid", If(deviceid, ""))))
@@ -223,10 +221,8 @@ Public Class dbAccess
     End Function
 
 
-    Public Function GetEmailContacts(sCompany As String)
-        Dim s As String
-        s = QuickQuery("SELECT emaillist FROM tblCompany WHERE company=@company", New SqlParameter("@company", If(sCompany, "")))
-        Return s
+    Public Function GetEmailContacts(sCompany As String) As String
+        Return QuickQuery("SELECT emaillist FROM tblCompany WHERE company=@company", New SqlParameter("@company", If(sCompany, "")))
     End Function
 
     Public Class dbRow
