@@ -35,10 +35,10 @@ Public Class dbAccess
             dtFrom = Date.Today.AddDays(-1)
             dtTo = dtFrom.AddDays(1)
         ElseIf period = "thisweek" Then
-            dtFrom = Date.Today.AddDays(0 - ((Now.DayOfWeek + 6) Mod 7))
+            dtFrom = Date.Today.AddDays(-((Now.DayOfWeek + 6) Mod 7))
             dtTo = dtFrom.AddDays(7)
         ElseIf period = "lastweek" Then
-            dtFrom = Date.Today.AddDays(0 - ((Now.DayOfWeek + 6) Mod 7 + 7))
+            dtFrom = Date.Today.AddDays(-((Now.DayOfWeek + 6) Mod 7 + 7))
             dtTo = dtFrom.AddDays(7)
         Else
             dtFrom = DateSerial(2014, 1, 1)
@@ -204,7 +204,7 @@ Public Class dbAccess
 
 
         Dim iWeekCount As Integer
-        Dim dtStartOfWeek As Date = d1.AddDays(0 - d1.DayOfWeek)
+        Dim dtStartOfWeek As Date = d1.AddDays(-d1.DayOfWeek)
         Dim sSQL As String
 
         Dim list As New List(Of dbRow)
